@@ -544,7 +544,7 @@ Public Class ClsGerirSeries
             objWebRequest.Headers.Add("SOAPAction", sSoapAction)
 
             ' Add CertificateService
-            objCertificate.Import(m_CaminhoCertificado, m_SenhaCertificado, X509KeyStorageFlags.DefaultKeySet)
+            objCertificate = New X509Certificate2(m_CaminhoCertificado, m_SenhaCertificado, X509KeyStorageFlags.DefaultKeySet)
             objWebRequest.ClientCertificates.Add(objCertificate)
 
             ' WebRequest Parameter
@@ -609,8 +609,7 @@ Public Class ClsGerirSeries
             ' UTC with the sortable "s" format plus a literal Z, e.g. yyyy-MM-ddTHH:mm:ssZ. Local
             ' time here would shift the timestamp the service receives.
             strDataCreated = DateTime.UtcNow.ToString("s") & "Z"
-            Dim certificadoPublico As New X509Certificate2
-            certificadoPublico.Import(caminhoCertificadoPublico)
+            Dim certificadoPublico As New X509Certificate2(caminhoCertificadoPublico)
 
             ' Only the public part is exported (False), then loaded into an
             ' RSACryptoServiceProvider for the Encrypt call below.
@@ -758,13 +757,13 @@ Public Class ClsGerirSeries
         m_ErroPos = -106
 
         Try
-            ' The date argument overrides any stored start date, formatted as yyyy-MM-dd for
-            ' dataInicioPrevUtiliz.
+            ' The date and number arguments override the stored start date and number; the date is
+            ' formatted as yyyy-MM-dd for dataInicioPrevUtiliz.
             m_sDataIniSerie = DtIniUtilz.ToString("yyyy-MM-dd")
-            m_iNumIniSerie = NumIniSerie
+            m_iNumIniSerie = NumIniUtilz
 
             If EncryptAT() Then 'criar toas a keys para uso do sistema
-                m_iNumIniSerie = NumIniSerie
+                m_iNumIniSerie = NumIniUtilz
                 m_sDataIniSerie = DtIniUtilz.ToString("yyyy-MM-dd")
                 ' Values are concatenated as-is, so series codes must contain no '<' or '&'. The
                 ' Base64 fields never contain them.
@@ -788,8 +787,7 @@ Public Class ClsGerirSeries
                 strSerieResult.Append("<tipoSerie>" & TipoSerieString & "</tipoSerie>")
                 strSerieResult.Append("<classeDoc>" & ClasseDocString & "</classeDoc>")
                 strSerieResult.Append("<tipoDoc>" & TipoDocString & "</tipoDoc>")
-                ' NumIniSerie comes from NumUltDoc read by GetInfTipoDocumento, with a minimum of
-                ' 1.
+                ' NumIniSerie is the start number passed to this call.
                 strSerieResult.Append("<numInicialSeq>" & NumIniSerie.ToString & "</numInicialSeq>")
                 strSerieResult.Append("<dataInicioPrevUtiliz>" & DataIniSerie & "</dataInicioPrevUtiliz>")
                 strSerieResult.Append("<numCertSWFatur>47</numCertSWFatur>")
@@ -1439,8 +1437,7 @@ Public Class ClsGerirSeries
             Dim strDataCreated As String
 
             strDataCreated = DateTime.UtcNow.ToString("s") & "Z"
-            Dim certificadoPublico As New X509Certificate2
-            certificadoPublico.Import(caminhoCertificadoPublico)
+            Dim certificadoPublico As New X509Certificate2(caminhoCertificadoPublico)
 
             Dim chavePublica As String = certificadoPublico.PublicKey.Key.ToXmlString(False)
 

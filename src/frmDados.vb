@@ -174,6 +174,7 @@ Public Class frmDados
         Dim msg As String = ""
         Dim resp As Boolean = False
         Dim cancelado As Boolean = False
+        Dim enviado As Boolean = False
 
         If m_opRegistar Then
             resp = True
@@ -192,6 +193,7 @@ Public Class frmDados
                 cancelado = (MsgBox("Confirma o registo desta série?", MsgBoxStyle.YesNo, Me.m_Titulo) = MsgBoxResult.No)
                 If Not cancelado Then
                     m_ObSerie.DefaultDate = Me.Ecr_DataInicial.Value
+                    enviado = True
                     resp = m_ObSerie.RegistarSerie(Me.Ecr_DataInicial.Value, CLng(Me.Ecr_NumInicial.Value))
                     If resp Then
                         msg = "Série registada com sucesso..."
@@ -208,6 +210,7 @@ Public Class frmDados
                 Else
                     cancelado = (MsgBox("Confirma a finalização desta série?", MsgBoxStyle.YesNo, Me.m_Titulo) = MsgBoxResult.No)
                     If Not cancelado Then
+                        enviado = True
                         resp = m_ObSerie.FinalizarSerie
                         If resp Then
                             msg = "Série finalizada com sucesso..."
@@ -223,6 +226,7 @@ Public Class frmDados
                 Else
                     cancelado = (MsgBox("Confirma a anulação desta série?", MsgBoxStyle.YesNo, Me.m_Titulo) = MsgBoxResult.No)
                     If Not cancelado Then
+                        enviado = True
                         resp = m_ObSerie.AnularSerie
                         If resp Then
                             msg = "Série anulada com sucesso..."
@@ -238,6 +242,12 @@ Public Class frmDados
         If Not cancelado Then
             If Not resp Then
                 MsgBox(msg, MsgBoxStyle.Critical, Me.m_Titulo)
+                ' After a failed call to the service, show its request and reply files
+                ' (S_SERIE_<id>.xml and R_SERIE_<id>.xml).
+                If enviado Then
+                    Dim fMsg As New frmMsg("_SERIE_" & m_TipoDocID.ToString)
+                    fMsg.ShowDialog()
+                End If
             Else
                 MsgBox(msg, MsgBoxStyle.Information, Me.m_Titulo)
                 ' After a success, move to the next series. On the last of several, stay there and
