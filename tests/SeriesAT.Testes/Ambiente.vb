@@ -15,14 +15,17 @@ Friend Module Ambiente
     Public Const NIF As String = "999999990"
 
     ' O programa lê os certificados da pasta de arranque, que nos testes é a do test host: são
-    ' copiados para lá da pasta dos testes, onde o stand-in da AT os deixa.
-    Public Function NovaSerie(Optional sPasswordWS As String = "senhaWS", Optional sLigacao As String = LIGACAO) As ClsGerirSeries
+    ' copiados para lá, uma vez, da pasta dos testes, onde o stand-in da AT os deixa.
+    Sub New()
         Dim sOrigem As String = AppDomain.CurrentDomain.BaseDirectory.TrimEnd(Path.DirectorySeparatorChar)
         For Each sFicheiro As String In {"TesteWebservices.pfx", "ChaveCifraPublicaAT2027.cer"}
             If sOrigem <> Application.StartupPath Then
                 File.Copy(Path.Combine(sOrigem, sFicheiro), Path.Combine(Application.StartupPath, sFicheiro), True)
             End If
         Next
+    End Sub
+
+    Public Function NovaSerie(Optional sPasswordWS As String = "senhaWS", Optional sLigacao As String = LIGACAO) As ClsGerirSeries
         Return New ClsGerirSeries(sLigacao, NIF, "1", sPasswordWS, "testes", True, "PROG01")
     End Function
 
