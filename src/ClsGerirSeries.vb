@@ -93,11 +93,10 @@ Public Class ClsGerirSeries
 
     Public Sub New(sConnection As String, sEmpNIF As String, sUserWS As String, sUserWSPwd As String, _
                    sUserApp As String, bUsoTestes As Boolean, sCodVB6 As String)
-        ' Only the value exposed by EmpresaNIF is cleaned. The username below uses sEmpNIF as
-        ' passed: "123456789" and "2" give "123456789/2".
+        ' The username below uses the cleaned NIF: "123 456.789" and "2" give "123456789/2".
         m_EmpresaNIF = sEmpNIF.Replace(" ", "")
         m_EmpresaNIF = m_EmpresaNIF.Replace(".", "")
-        m_UserWS = sEmpNIF & "/" & sUserWS
+        m_UserWS = m_EmpresaNIF & "/" & sUserWS
         m_UserWsPwd = sUserWSPwd
         m_UserApp = sUserApp
         m_CodigoVB6 = sCodVB6
