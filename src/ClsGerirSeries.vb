@@ -156,9 +156,9 @@ Public Class ClsGerirSeries
     End Property
 
     'Get da mensagem XML enviada
-    Public ReadOnly Property MXLMsg() As String
+    Public ReadOnly Property XMLMsg() As String
         Get
-            MXLMsg = m_XMLMsg
+            XMLMsg = m_XMLMsg
         End Get
     End Property
 

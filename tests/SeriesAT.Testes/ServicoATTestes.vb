@@ -19,7 +19,7 @@ Public Class ServicoATTestes
         Dim oSerie As ClsGerirSeries = NovaSerie()
         Assert.True(oSerie.GetInfTipoDocumento(1), oSerie.Mensagem)
         Assert.True(oSerie.RegistarSerie(Today, 5), oSerie.Mensagem)
-        Assert.Contains("<numInicialSeq>5</numInicialSeq>", oSerie.MXLMsg)
+        Assert.Contains("<numInicialSeq>5</numInicialSeq>", oSerie.XMLMsg)
         Assert.NotEqual("", oSerie.CodValidacaoSerie)
         Assert.Equal(oSerie.CodValidacaoSerie, ExecutarSQL("SELECT ATSerieTipoDoc FROM TipoDocumento WHERE IdTipoDoc = 1"))
         Assert.Equal(1, CInt(ExecutarSQL("SELECT StSerieTipoDoc FROM TipoDocumento WHERE IdTipoDoc = 1")))
@@ -46,7 +46,7 @@ Public Class ServicoATTestes
         Dim oSerie As ClsGerirSeries = NovaSerie()
         Assert.True(oSerie.GetInfTipoDocumento(3), oSerie.Mensagem)
         Assert.True(oSerie.FinalizarSerie(), oSerie.Mensagem)
-        Assert.Contains("<seqUltimoDocEmitido>3</seqUltimoDocEmitido>", oSerie.MXLMsg)
+        Assert.Contains("<seqUltimoDocEmitido>3</seqUltimoDocEmitido>", oSerie.XMLMsg)
         Assert.Equal(3, CInt(ExecutarSQL("SELECT StSerieTipoDoc FROM TipoDocumento WHERE IdTipoDoc = 3")))
         Assert.Equal(2, CInt(ExecutarSQL("SELECT MAX(Operacao) FROM TipoDocAT WHERE IdTipoDoc = 3")))
     End Sub
