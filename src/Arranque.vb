@@ -12,7 +12,7 @@ Module Arranque
 
     Dim mySeries As ClsGerirSeries
     Dim Versao As String = ""
-    Dim Listagem As String = ""
+    Dim Titulo As String = ""
     Dim sArgs As New ArrayList
     Dim Sucesso As Boolean = False
 
@@ -21,7 +21,7 @@ Module Arranque
     With My.Application.Info.Version
       Versao = .Major & "." & .Minor & "." & .Build
     End With
-    Listagem = My.Application.Info.Title & " v" & Versao
+    Titulo = My.Application.Info.Title & " v" & Versao
 
     Try
       For i As Integer = 0 To My.Application.CommandLineArgs.Count - 1
@@ -29,11 +29,11 @@ Module Arranque
       Next
 
       If sArgs.Count < 1 Then
-        MsgBox(My.Application.Info.ProductName & " - Chamada inválida.", MsgBoxStyle.Critical, Listagem)
+        MsgBox(My.Application.Info.ProductName & " - Chamada inválida.", MsgBoxStyle.Critical, Titulo)
       ElseIf sArgs(0) <> "v25W.SERIES.AT" Then
-        MsgBox(My.Application.Info.ProductName & " - Acesso não autorizado.", MsgBoxStyle.Critical, Listagem)
+        MsgBox(My.Application.Info.ProductName & " - Acesso não autorizado.", MsgBoxStyle.Critical, Titulo)
       ElseIf sArgs.Count < 13 Then
-        MsgBox(My.Application.Info.ProductName & " - Parâmetros incompletos.", MsgBoxStyle.Critical, Listagem)
+        MsgBox(My.Application.Info.ProductName & " - Parâmetros incompletos.", MsgBoxStyle.Critical, Titulo)
       Else
         Sucesso = True
       End If
@@ -52,12 +52,12 @@ Module Arranque
         End Try
 
         mySQL.Item("Connect Timeout") = sArgs(5)
-        Dim tipoSQL As String = CStr(sArgs(6))
-        Dim sslSQL As Boolean = CStr(sArgs(7)).ToUpper() = "S"
-        Dim proxyServer As String = CStr(sArgs(8))
-        Dim proxyUser As String = CStr(sArgs(9))
-        Dim proxyPwd As String = CStr(sArgs(10))
-        Dim proxyDoamin As String = CStr(sArgs(11))
+        Dim sEmpNIF As String = CStr(sArgs(6))
+        Dim bUsoTestes As Boolean = CStr(sArgs(7)).ToUpper() = "S"
+        Dim sCodVB6 As String = CStr(sArgs(8))
+        Dim sUserWS As String = CStr(sArgs(9))
+        Dim sUserWSPwd As String = CStr(sArgs(10))
+        Dim sUserApp As String = CStr(sArgs(11))
 
         Dim _step As Integer = CInt(sArgs(12)) '0-Certificado,1-Lista Séries de Cert,2-Criar série,3-Inutilizar séries, 4-Associar certificados+séries à lista de comps, 5-Consultar estado séries disponíveis
         Dim listIDs As New List(Of Int64) 'Lista de Ids de Empresa para associação ao número de série do certificado ativo
@@ -69,7 +69,7 @@ Module Arranque
           Next
         End If
 
-        mySeries = New ClsGerirSeries(mySQL.ConnectionString, tipoSQL, proxyUser, proxyPwd, proxyDoamin, sslSQL, proxyServer)
+        mySeries = New ClsGerirSeries(mySQL.ConnectionString, sEmpNIF, sUserWS, sUserWSPwd, sUserApp, bUsoTestes, sCodVB6)
 
         Try
 
@@ -77,21 +77,21 @@ Module Arranque
             If _step >= 5 Then
 
               If Not Await .ConsultarSeriesAsync(_step) Then
-                MsgBox("Erro (" & .ErroNumero & "):" & .Mensagem, MsgBoxStyle.Critical, Listagem)
+                MsgBox("Erro (" & .ErroNumero & "):" & .Mensagem, MsgBoxStyle.Critical, Titulo)
               Else
                 ' Steps 5 to 10 succeed silently; only steps above 10 show the success message.
                 If _step > 10 Then
-                  MsgBox(.Mensagem, MsgBoxStyle.Information, Listagem)
+                  MsgBox(.Mensagem, MsgBoxStyle.Information, Titulo)
                 End If
               End If
             Else
-              Dim XX As New frmDados(_step, mySeries, listIDs, Listagem)
-              XX.ShowDialog()
+              Dim fDados As New frmDados(_step, mySeries, listIDs, Titulo)
+              fDados.ShowDialog()
             End If
           End With
 
         Catch ex As Exception
-          MsgBox("Erro inesperado: " & ex.Message, MsgBoxStyle.Critical, Listagem)
+          MsgBox("Erro inesperado: " & ex.Message, MsgBoxStyle.Critical, Titulo)
         End Try
       End If
 
