@@ -59,10 +59,10 @@ Module Arranque
         Dim sUserWSPwd As String = CStr(sArgs(10))
         Dim sUserApp As String = CStr(sArgs(11))
 
-        Dim _step As Integer = CInt(sArgs(12)) '0-Certificado,1-Lista Séries de Cert,2-Criar série,3-Inutilizar séries, 4-Associar certificados+séries à lista de comps, 5-Consultar estado séries disponíveis
-        Dim listIDs As New List(Of Int64) 'Lista de Ids de Empresa para associação ao número de série do certificado ativo
+        Dim _step As Integer = CInt(sArgs(12)) '0,1-Registar série, 2-Anular série, 3,4-Finalizar série, 5 e seguintes-Consultar séries
+        Dim listIDs As New List(Of Int64) 'Lista de Ids de TipoDocumento das séries a tratar
         If _step <= 4 Then
-          ' Company IDs start at the 14th argument and are read only for steps 0 to 4; a
+          ' Document type IDs start at the 14th argument and are read only for steps 0 to 4; a
           ' non-numeric one ends the run through the outer handler.
           For i As Integer = 13 To sArgs.Count - 1
             listIDs.Add(CInt(sArgs(i)))
