@@ -375,11 +375,11 @@ Public Class ClsGerirSeries
                     " WHERE IdTipoDoc = " & m_iTipoDocID.ToString
 
             Dim iTipoDocRec As SqlDataReader = Nothing
-            Dim iCommand2 As SqlCommand
-            iCommand2 = m_Conn.CreateCommand()
-            iCommand2.CommandType = CommandType.Text
-            iCommand2.CommandText = strSQL
-            iTipoDocRec = iCommand2.ExecuteReader
+            Dim iCommand As SqlCommand
+            iCommand = m_Conn.CreateCommand()
+            iCommand.CommandType = CommandType.Text
+            iCommand.CommandText = strSQL
+            iTipoDocRec = iCommand.ExecuteReader
 
             If iTipoDocRec.Read() Then
                 With iTipoDocRec
