@@ -524,11 +524,10 @@ Public Class ClsGerirSeries
     Private Function PrepararSendMsg(lcXML As String) As String
 
         ' Set Certificate
-        Dim objCertificate As New System.Security.Cryptography.X509Certificates.X509Certificate2()
+        Dim objCertificate As X509Certificate2
 
         ' Set Message
-        Dim postData As String = lcXML
-        Dim ByteArray As Byte() = Encoding.UTF8.GetBytes(postData)
+        Dim ByteArray As Byte() = Encoding.UTF8.GetBytes(lcXML)
 
         ' Declare Variables
         Dim objDataStream As IO.Stream
@@ -1323,7 +1322,7 @@ Public Class ClsGerirSeries
                      CvTextoSQL(m_XMLResp) & ", " &
                      CvTextoSQL(m_UserApp) & " )"
                 iCommand.CommandText = strSQL
-                Dim iResult As Integer = iCommand.ExecuteNonQuery()
+                iCommand.ExecuteNonQuery()
                 bResult = True
             Else
                 bResult = False
@@ -1389,7 +1388,7 @@ Public Class ClsGerirSeries
                      CvTextoSQL(m_XMLResp) & ", " &
                      CvTextoSQL(m_UserApp) & " )"
                 iCommand.CommandText = strSQL
-                Dim iResult As Integer = iCommand.ExecuteNonQuery()
+                iCommand.ExecuteNonQuery()
                 bResult = True
             Else
                 bResult = False
@@ -1616,7 +1615,7 @@ Public Class ClsGerirSeries
     Private Async Function PrepararSendMsgAsync(lcXML As String) As Task(Of String)
 
         ' Set Certificate
-        Dim objCertificate As New System.Security.Cryptography.X509Certificates.X509Certificate2()
+        Dim objCertificate As X509Certificate2
         Dim strResponseData As String
 
         Dim result As String = "Error"
