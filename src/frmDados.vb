@@ -73,7 +73,7 @@ Public Class frmDados
         ' is shown. lblInfo keeps its previous text.
         If Not m_ObSerie.GetInfTipoDocumento(m_TipoDocID) Then
             Info_Nif.Text = m_ObSerie.EmpresaNIF
-            Info_Serie.Text = "ID=" & CStr(m_TipoDocID)
+            Info_Serie.Text = "ID=" & m_TipoDocID
             Info_Tipo.Text = "(ERRO)"
             Ecr_DataInicial.Value = Now()
             Ecr_NumInicial.Value = 0
@@ -96,7 +96,7 @@ Public Class frmDados
                     If .NumIniSerie > 0 Then
                         ' Defaults to 1 so the value passes the "at least 1" check in
                         ' bt_executa_Click.
-                        Ecr_NumInicial.Value = CLng(.NumIniSerie)
+                        Ecr_NumInicial.Value = .NumIniSerie
                     Else
                         Ecr_NumInicial.Value = 1
                     End If
@@ -105,7 +105,7 @@ Public Class frmDados
                 Else
                     ' For cancel and finalise, the number field shows the last document number and
                     ' the start date is hidden.
-                    Ecr_NumInicial.Value = CLng(.lastNumSerie)
+                    Ecr_NumInicial.Value = .lastNumSerie
                     lblNum.Text = "Número do último documento :"
                     lblData.Visible = False
                     Ecr_DataInicial.Visible = False

@@ -19,8 +19,8 @@ Public Class frmMsg
         Me.lblDoc.Text = "Doc ID = " & vbCrLf & DocID
         ' Both files sit in the startup folder: R<DocID>.xml holds the response and S<DocID>.xml
         ' the request.
-        m_FileResposta = Application.StartupPath & "\R" & DocID.ToString & ".xml"
-        m_FileEnvio = Application.StartupPath & "\S" & DocID.ToString & ".xml"
+        m_FileResposta = Application.StartupPath & "\R" & DocID & ".xml"
+        m_FileEnvio = Application.StartupPath & "\S" & DocID & ".xml"
 
         Try
 
